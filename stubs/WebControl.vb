@@ -14,6 +14,7 @@ Namespace Awesomium.Windows.Forms
         Private document As Dom.IDocument
         Private engine As Engine
         Private address As Uri
+        Private loadedHref As String
         Private started As Boolean
 
         Public Event DocumentReady As EventHandler(Of DocumentReadyEventArgs)
@@ -67,6 +68,7 @@ Namespace Awesomium.Windows.Forms
             End If
             Dim html = If(page.IsFile AndAlso File.Exists(page.LocalPath), File.ReadAllText(page.LocalPath), "")
             document = context.OpenAsync(Sub(r) r.Content(html).Address(page.AbsoluteUri)).Result
+            loadedHref = document.Location.Href
             engine = scripting.GetOrCreateJint(document)
             For Each g In globals
                 engine.SetValue(g.Key, ToPage(g.Value))
@@ -97,7 +99,9 @@ Namespace Awesomium.Windows.Forms
 
         ' A page that sent itself elsewhere (window.location) gets that page loaded.
         Private Sub FollowLocation()
-            If document.Location.Href <> address.AbsoluteUri Then Source = New Uri(document.Location.Href)
+            If document.Location.Href = loadedHref Then Return
+            loadedHref = document.Location.Href
+            Source = New Uri(loadedHref)
         End Sub
 
         ' A script error is only logged, as a browser does.
