@@ -347,24 +347,25 @@ Public Class Nitrix
     Private Function ui_createNew(sender As Object, e As JavascriptMethodEventArgs) As JSValue
         Dim element = e.Arguments.ElementAt(0).ToString
         Dim nodeID = e.Arguments.ElementAt(1).ToString
-        Return Me.NiBase.ExecuteJavascriptWithResult("var elem = document.createElement('" & element & "'); elem.id='" & nodeID & "'); return elem;")
+        Return Me.NiBase.ExecuteJavascriptWithResult("var elem = document.createElement('" & element & "'); elem.id='" & nodeID & "'; return elem;")
     End Function
 
     Private Function ui_addRaw(sender As Object, e As JavascriptMethodEventArgs) As JSValue
         Dim type = e.Arguments.ElementAt(0).ToString
         Dim src = e.Arguments.ElementAt(1).ToString
-        Return False
+        NiBase.ExecuteJavascript("var body  = document.getElementsByTagName('body')[0];var raw = document.createElement('" & type & "'); raw.innerHTML = '" & src & "'; body.appendChild(raw)")
+        Return JSValue.Null
     End Function
 
     Private Function ui_addSource(sender As Object, e As JavascriptMethodEventArgs) As JSValue
         Dim type = e.Arguments.ElementAt(0).ToString
         Dim src = e.Arguments.ElementAt(1).ToString
         If type = "link" Then
-            NiBase.ExecuteJavascript("var head  = document.getElementsByTagName('head')[0];var link = document.createElement('link'); link.id = cssId; link.rel = 'stylesheet'; link.type = 'text/css'; link.href = '" & src & "'; link.media = 'all'; head.appendChild(link)")
+            NiBase.ExecuteJavascript("var head  = document.getElementsByTagName('head')[0];var link = document.createElement('link'); link.rel = 'stylesheet'; link.type = 'text/css'; link.href = '" & src & "'; link.media = 'all'; head.appendChild(link)")
         ElseIf type = "script" Then
-            NiBase.ExecuteJavascript("var head  = document.getElementsByTagName('head')[0];var link = document.createElement('script'); link.id = jsId; link.src = '" & src & "'; head.appendChild(link)")
+            NiBase.ExecuteJavascript("var head  = document.getElementsByTagName('head')[0];var link = document.createElement('script'); link.src = '" & src & "'; head.appendChild(link)")
         Else
-            NiBase.ExecuteJavascript("var body  = document.getElementsByTagName('body')[0];var link = document.createElement('script'); link.id = jsId; link.innerHTML = '" & src & "'; body.appendChild(link)")
+            NiBase.ExecuteJavascript("var body  = document.getElementsByTagName('body')[0];var link = document.createElement('script'); link.innerHTML = '" & src & "'; body.appendChild(link)")
         End If
         Return JSValue.Null
     End Function
@@ -990,7 +991,7 @@ Public Class Nitrix
             Case "applicationVersion"
                 Return AppVersion
             Case "runtimeVersion"
-                Return NitrixVersion
+                Return runtimeVersion
             Case "currentUser"
                 Return Environment.UserName
             Case Else
@@ -1013,7 +1014,7 @@ Public Class Nitrix
         Dim reportC As JSFunction = CType(e.Arguments.ElementAt(5), JSFunction)
 
         AddHandler wc.DownloadFileCompleted, Sub(s As Object, d As System.ComponentModel.AsyncCompletedEventArgs)
-                                                 reportP.Call(Nothing, Nothing)
+                                                 reportC.Call(Nothing, Nothing)
                                              End Sub
         AddHandler wc.DownloadProgressChanged, Sub(s As Object, d As DownloadProgressChangedEventArgs)
                                                    reportP.Call(Nothing, New JSValue() {New JSValue(d.ProgressPercentage)})
@@ -1038,7 +1039,7 @@ Public Class Nitrix
         Dim reportC As JSFunction = CType(e.Arguments.ElementAt(3), JSFunction)
 
         AddHandler wc.DownloadFileCompleted, Sub(s As Object, d As System.ComponentModel.AsyncCompletedEventArgs)
-                                                 reportP.Call(Nothing, Nothing)
+                                                 reportC.Call(Nothing, Nothing)
                                              End Sub
         AddHandler wc.DownloadProgressChanged, Sub(s As Object, d As DownloadProgressChangedEventArgs)
                                                    reportP.Call(Nothing, New JSValue() {New JSValue(d.ProgressPercentage)})
@@ -1294,7 +1295,7 @@ Public Class Nitrix
                 Dim ev As KeyValuePair(Of String, String) = workList.Last
                 If NiBase.IsDocumentReady = True Then
                     NiBase.Invoke(Sub()
-                                      Me.NiBase.ExecuteJavascript(ev.Key & "(" & ev.Value & ")")
+                                      Me.NiBase.ExecuteJavascript(ev.Key & "('" & ev.Value & "')")
                                   End Sub)
                     While workerActive = True
                         Thread.Sleep(50)
