@@ -14,6 +14,7 @@ Public Class NitroApp
     Public ReadOnly Name As String
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory("nitro").FullName
     Private process As Process
+    Private ReadOnly errors As New Text.StringBuilder
 
     Public Sub New(name As String, script As String, Optional permissions As String = """app"", ""fs""", Optional version As Integer = 3, Optional firstRun As Boolean = False)
         Me.Name = name
@@ -21,8 +22,7 @@ Public Class NitroApp
         Dim runtime = If(version = 3, ", ""runtime"": {""version"": ""1.0.0.6"", ""gpu_acceleration"": ""false""}", "")
         File.WriteAllText(Path.Combine(Folder, "manifest.json"), "{""manifest_version"": " & version & ", ""application"": {""name"": """ & name &
                           """, ""version"": ""1.2.3"", ""homepage"": ""*/index.html""" & icon & ", ""permissions"": [" & permissions & "]}" & runtime & "}")
-        File.WriteAllText(Path.Combine(Folder, "index.html"), "<html><head><title>" & name & " page</title></head><body><div id='box' class='c'>x</div><script>" &
-                          "var OUT = '" & Path.Combine(Folder, "out.txt") & "'; function note(s) { fs.writeFile(OUT, s + '\n', true); }" & vbLf & script & "</script></body></html>")
+        Page("index.html", name & " page", script)
         File.Copy(Path.Combine(Root, "example", "icon.png"), Path.Combine(Folder, "icon.png"))
         If Directory.Exists(SessionFolder) Then Directory.Delete(SessionFolder, True)
         If Not firstRun Then
@@ -31,16 +31,28 @@ Public Class NitroApp
         End If
     End Sub
 
+    ' Writes a page of the app; its script has note(text).
+    Public Function Page(fileName As String, title As String, script As String) As String
+        File.WriteAllText(Path.Combine(Folder, fileName), "<html><head><title>" & title & "</title></head><body><div id='box' class='c'>x</div><script>" &
+                          "var OUT = '" & Path.Combine(Folder, "out.txt") & "'; function note(s) { fs.writeFile(OUT, s + '\n', true); }" & vbLf & script & "</script></body></html>")
+        Return Path.Combine(Folder, fileName)
+    End Function
+
     Public ReadOnly Property SessionFolder As String
         Get
             Return Path.Combine(ExeFolder, Name & "_session")
         End Get
     End Property
 
+    ' Starts the app, ending it first if it runs.
     Public Function Start() As NitroApp
+        Run("pkill", "-f " & Folder)
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(ExeFolder, "NitroJS.exe") & """ """ & Path.Combine(Folder, "manifest.json") & """")
         info.Environment("PATH") = Path.Combine(Root, "stubs") & ":" & Environment.GetEnvironmentVariable("PATH")
+        info.RedirectStandardError = True
         process = Process.Start(info)
+        AddHandler process.ErrorDataReceived, Sub(sender, e) errors.AppendLine(e.Data)
+        process.BeginErrorReadLine()
         Return Me
     End Function
 
@@ -54,7 +66,7 @@ Public Class NitroApp
             End If
             Threading.Thread.Sleep(100)
         Next
-        Throw New TimeoutException("the page did not note " & last & ": " & If(File.Exists(out), File.ReadAllText(out), "nothing"))
+        Throw New TimeoutException("the page did not note " & last & ": " & If(File.Exists(out), File.ReadAllText(out), "nothing") & vbLf & errors.ToString())
     End Function
 
     ' Waits for the app to end by itself, as app.close() ends it.
@@ -72,13 +84,36 @@ Public Class NitroApp
         Return Nothing
     End Function
 
-    ' Answers a dialog as a user does: focuses the window with that title, types the text, presses Return.
-    Public Shared Sub Answer(title As String, Optional text As String = "")
+    ' Whether no X window's name matches the pattern, waited for.
+    Public Shared Function Gone(pattern As String) As Boolean
+        Return Eventually(Function() Xdotool("search --name """ & pattern & """") = "")
+    End Function
+
+    ' Whether the check comes true within 30 seconds.
+    Public Shared Function Eventually(check As Func(Of Boolean)) As Boolean
+        For i = 1 To 150
+            If check() Then Return True
+            Threading.Thread.Sleep(200)
+        Next
+        Return False
+    End Function
+
+    ' Answers a dialog as a user does: focuses the window with that title, types the text, presses the keys
+    ' (again, should the dialog not have taken them).
+    Public Shared Sub Answer(title As String, Optional text As String = "", Optional keys As String = "Return")
         Dim w = Window("^" & title & "$")
         Assert.NotNull(w)
+        Threading.Thread.Sleep(500)
         Xdotool("windowfocus --sync " & w)
         If text <> "" Then Xdotool("type --delay 50 """ & text & """")
-        Xdotool("key Return")
+        For i = 1 To 5
+            Xdotool("windowfocus --sync " & w)
+            Xdotool("key --delay 300 " & keys)
+            For j = 1 To 10
+                If Xdotool("getwindowname " & w) = "" Then Return
+                Threading.Thread.Sleep(200)
+            Next
+        Next
     End Sub
 
     Public Shared Function Xdotool(args As String) As String
@@ -103,8 +138,8 @@ Public Class NitroApp
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If process IsNot Nothing AndAlso Not process.HasExited Then process.Kill()
-        process?.WaitForExit()
+        Run("pkill", "-f " & Folder)
+        process?.WaitForExit(5000)
         Directory.Delete(Folder, True)
         If Directory.Exists(SessionFolder) Then Directory.Delete(SessionFolder, True)
     End Sub
