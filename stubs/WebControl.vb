@@ -93,7 +93,7 @@ Namespace Awesomium.Windows.Forms
             RaiseEvent TitleChanged(Me, New TitleChangedEventArgs With {.Title = document.Title})
             RaiseEvent DocumentReady(Me, New DocumentReadyEventArgs With {.ReadyState = DocumentReadyState.Loaded})
             RaiseEvent LoadingFrameComplete(Me, New FrameEventArgs)
-            IsDocumentReady = True
+            IsDocumentReady = page Is address
             FollowLocation()
         End Sub
 
