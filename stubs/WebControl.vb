@@ -66,7 +66,7 @@ Namespace Awesomium.Windows.Forms
                 started = True
                 RaiseEvent ProcessCreated(Me, New WebViewEventArgs)
             End If
-            Dim html = If(page.IsFile AndAlso File.Exists(page.LocalPath), File.ReadAllText(page.LocalPath), "")
+            Dim html = ReadFile(page)
             document = context.OpenAsync(Sub(r) r.Content(html).Address(page.AbsoluteUri)).Result
             loadedHref = document.Location.Href
             engine = scripting.GetOrCreateJint(document)
@@ -86,8 +86,7 @@ Namespace Awesomium.Windows.Forms
             Dim getStyle As New ClrFunction(engine, "style", Function(t, a) ScriptValue.FromObject(engine, ElementCssInlineStyleExtensions.GetStyle(CObj(t).Value)))
             Run(Function() engine.Call(engine.Evaluate("(function (get) { var p = document.documentElement; while (Object.getPrototypeOf(Object.getPrototypeOf(p)) !== Object.prototype) p = Object.getPrototypeOf(p); if (!('style' in document.documentElement)) Object.defineProperty(p, 'style', {get: get}); })"), getStyle))
             For Each script In document.Scripts.ToArray()
-                Dim src = New Uri(page, script.GetAttribute("src") & "")
-                Dim code = If(Not script.HasAttribute("src"), script.Text, If(src.IsFile AndAlso File.Exists(src.LocalPath), File.ReadAllText(src.LocalPath), ""))
+                Dim code = If(script.HasAttribute("src"), ReadFile(New Uri(page, script.GetAttribute("src"))), script.Text)
                 Run(Function() engine.Evaluate(code))
             Next
             RaiseEvent TitleChanged(Me, New TitleChangedEventArgs With {.Title = document.Title})
@@ -96,6 +95,11 @@ Namespace Awesomium.Windows.Forms
             IsDocumentReady = page Is address
             FollowLocation()
         End Sub
+
+        ' Pages and their scripts come from files; what is not a file here reads as empty.
+        Private Shared Function ReadFile(ByVal address As Uri) As String
+            Return If(address.IsFile AndAlso File.Exists(address.LocalPath), File.ReadAllText(address.LocalPath), "")
+        End Function
 
         ' A page that sent itself elsewhere (window.location) gets that page loaded.
         Private Sub FollowLocation()
