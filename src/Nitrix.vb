@@ -855,6 +855,7 @@ Public Class Nitrix
     Public Function app_setOpt(ByVal Sender As Object, ByVal e As JavascriptMethodEventArgs) As JSValue
         If permissionGrantedFor("app") = False Then
             LogError("perm0:app", "You need permission to access this object")
+            Return JSValue.Null
         End If
         Select Case e.Arguments.ElementAt(0).ToString
             Case "system.style"

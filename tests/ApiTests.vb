@@ -4,12 +4,13 @@ Public Class ApiTests
     <Fact>
     Public Sub PermissionGateRefusesObjectsTheManifestDoesNotList()
         Using app = New NitroApp("J3 App", "debug.setOpt('notification.error', false); note('list ' + permission.list()); note('path ' + system.path('temp'));" &
-                                 "permission.remove('app'); note('get ' + app.get('applicationName')); permission.add('app'); permission.addList(['app']);" &
+                                 "permission.remove('app'); note('get ' + app.get('applicationName')); app.setOpt('system.immersive', true); permission.add('app'); permission.addList(['app']);" &
                                  "note('errors ' + debug.getErrorList())", permissions:="""app"", ""fs""").Start()
             Dim notes = app.Notes("errors")
             Assert.Equal({"list [app,fs]", "path null", "get null",
-                          "errors [perm0:sys > You need permission to access this object,perm0:app > You need permission to access this object," &
+                          "errors [perm0:sys > You need permission to access this object,perm0:app > You need permission to access this object,perm0:app > You need permission to access this object," &
                           "Depreciated > This API has been depreciated, Permissions are now placed in the manifest,Depreciated > This API has been depreciated, Permissions are now placed in the manifest]"}, notes)
+            Assert.DoesNotContain("0x3, 0x3, 0x0", NitroApp.Run("xprop", "-id " & NitroApp.Window("^J3 App page$") & " _MOTIF_WM_HINTS"))
         End Using
     End Sub
 
