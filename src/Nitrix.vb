@@ -1240,7 +1240,9 @@ Public Class Nitrix
 #Region "Temp task threading"
     Private Sub dispatchJob(ByVal task As String)
         Me.taskerActive = True
-        taskList.Add(task)
+        SyncLock taskList
+            taskList.Add(task)
+        End SyncLock
         Me.taskerActive = False
     End Sub
 
@@ -1255,7 +1257,7 @@ Public Class Nitrix
                 Return
             End If
             If taskList.Count > 0 Then
-                Dim job As String = taskList.Last
+                Dim job As String = taskList.First
                 If NiBase.IsDocumentReady = True Then
                     NiBase.Invoke(Sub()
                                       Me.NiBase.ExecuteJavascript(job)
@@ -1264,7 +1266,9 @@ Public Class Nitrix
                         Thread.Sleep(50)
                     End While
                     taskerActive = True
-                    taskList.Remove(taskList.Last)
+                    SyncLock taskList
+                        taskList.RemoveAt(0)
+                    End SyncLock
                     Me.taskerActive = False
                 End If
 
@@ -1278,7 +1282,9 @@ Public Class Nitrix
     Private Sub dispatchEvent(ByVal name As String, ByVal arg1 As String)
         Dim x As New KeyValuePair(Of String, String)(name, arg1)
         Me.workerActive = True
-        workList.Add(x)
+        SyncLock workList
+            workList.Add(x)
+        End SyncLock
         Me.workerActive = False
     End Sub
 
@@ -1293,7 +1299,7 @@ Public Class Nitrix
                 Return
             End If
             If workList.Count > 0 Then
-                Dim ev As KeyValuePair(Of String, String) = workList.Last
+                Dim ev As KeyValuePair(Of String, String) = workList.First
                 If NiBase.IsDocumentReady = True Then
                     NiBase.Invoke(Sub()
                                       Me.NiBase.ExecuteJavascript(ev.Key & "('" & ev.Value & "')")
@@ -1302,7 +1308,9 @@ Public Class Nitrix
                         Thread.Sleep(50)
                     End While
                     workerActive = True
-                    workList.Remove(workList.Last)
+                    SyncLock workList
+                        workList.RemoveAt(0)
+                    End SyncLock
                     Me.workerActive = False
                 End If
             End If

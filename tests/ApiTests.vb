@@ -83,8 +83,8 @@ Public Class ApiTests
 
     <Fact>
     Public Sub DeferredCodeRunsAfterThePageScript()
-        Using app = New NitroApp("J14 App", "react.call(function () { note('deferred ' + document.title) }); note('script')").Start()
-            Assert.Equal({"script", "deferred J14 App page"}, app.Notes("deferred"))
+        Using app = New NitroApp("J14 App", "react.call(function () { note('deferred ' + document.title); react.call(function () { note('nested') }) }); react.call(function () { note('second') }); note('script')").Start()
+            Assert.Equal({"script", "deferred J14 App page", "second", "nested"}, app.Notes("nested"))
         End Using
     End Sub
 
@@ -94,7 +94,7 @@ Public Class ApiTests
                                  "UI.identify('box', true); note(document.getElementById('box').getAttribute('style')); UI.identify('box', false);" &
                                  "UI.addSource('link', 'a.css'); UI.addSource('script', 'b.js'); UI.addSource('other', 'c'); UI.addRaw('p', 'raw');" &
                                  "note(document.head.innerHTML + document.getElementById('box').getAttribute('style') + document.body.lastChild.outerHTML);" &
-                                 "UI.clear(); react.call(function () { note(document.documentElement.innerHTML) }); UI.createLayout()").Start()
+                                 "UI.createLayout(); react.call(function () { note(document.documentElement.innerHTML) }); UI.clear()").Start()
             Assert.Equal({"box 1 n1", "outline: 2px solid rgba(255, 165, 0, 1)",
                           "<title>J15 App page</title><link rel=""stylesheet"" type=""text/css"" href=""a.css"" media=""all""><script src=""b.js""></script>outline: none<p>raw</p>",
                           "<head></head><body></body>"}, app.Notes("<head>"))

@@ -6,11 +6,7 @@ Public Class StartTests
         For version = 1 To 3
             Using app = New NitroApp("J1 v" & version, "note('script'); function startup(w) { note('startup:' + w + ':' + app.get('Name')) }" &
                                      "function load(w) { note('load:' + w) } function draw(w) { note('draw:' + w) }", version:=version).Start()
-                Dim notes = app.Notes("draw:titleChanged")
-                Assert.Equal("script", notes(0))
-                Assert.Contains("startup::J1 v" & version & " page", notes)
-                Assert.Contains("load:frame", notes)
-                Assert.Contains("draw:loadedFrame", notes)
+                Assert.Equal({"script", "draw:titleChanged", "startup::J1 v" & version & " page", "load:frame", "draw:loadedFrame"}, app.Notes("draw:loadedFrame"))
                 Dim w = NitroApp.Window("^J1 v" & version & " page$")
                 Assert.NotNull(w)
                 Assert.Equal(version >= 2, NitroApp.Run("xprop", "-id " & w & " _NET_WM_ICON").Contains("Icon (32 x 32)"))

@@ -9,8 +9,8 @@ Public Class WindowTests
         Using app = New NitroApp("J4 App", "function size() { return JSON.stringify(app.getPos()) + JSON.stringify(app.getSize()) }" &
                                  "function startup() { if (!fs.checkFile(OUT + '.flag')) { fs.createFile(OUT + '.flag'); app.restart(); return }" &
                                  "app.setPos(50, 60); app.setSize(400, 300); note(size()); var c = app.getCursor(); note(c.x + ',' + c.y); app.showBorder(false);" &
-                                 "react.call(function () { note(JSON.stringify(app.getSize())); app.minimize(); note('minimized') });" &
-                                 "react.call(function () { app.maximize() }) }").Start()
+                                 "react.call(function () { app.maximize() });" &
+                                 "react.call(function () { note(JSON.stringify(app.getSize())); app.minimize(); note('minimized') }) }").Start()
             Assert.Equal({"{""x"":50,""y"":60}{""width"":400,""height"":300}", "123,234", "{""width"":1024,""height"":768}", "minimized"}, app.Notes("minimized"))
             Assert.True(app.Exited())
             Dim w = NitroApp.Window("^J4 App page$")
