@@ -347,7 +347,7 @@ Public Class Nitrix
     Private Function ui_createNew(sender As Object, e As JavascriptMethodEventArgs) As JSValue
         Dim element = e.Arguments.ElementAt(0).ToString
         Dim nodeID = e.Arguments.ElementAt(1).ToString
-        Return Me.NiBase.ExecuteJavascriptWithResult("var elem = document.createElement('" & element & "'); elem.id='" & nodeID & "'; return elem;")
+        Return Me.NiBase.ExecuteJavascriptWithResult("var elem = document.createElement('" & element & "'); elem.id='" & nodeID & "'; elem;")
     End Function
 
     Private Function ui_addRaw(sender As Object, e As JavascriptMethodEventArgs) As JSValue
@@ -379,12 +379,12 @@ Public Class Nitrix
         Dim element As String = e.Arguments.ElementAt(0).ToString
         If element.StartsWith(".") Then
             Dim ec = element.Replace(".", "")
-            Return Me.NiBase.ExecuteJavascriptWithResult("return document.getElementsByClassName('" & ec & "')")
+            Return Me.NiBase.ExecuteJavascriptWithResult("document.getElementsByClassName('" & ec & "')")
         Else
             If element.StartsWith("#") Then
                 element = element.Replace("#", "")
             End If
-            Return Me.NiBase.ExecuteJavascriptWithResult("return document.getElementById('" & element & "')")
+            Return Me.NiBase.ExecuteJavascriptWithResult("document.getElementById('" & element & "')")
         End If
     End Function
 

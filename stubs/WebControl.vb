@@ -13,6 +13,8 @@ Namespace Awesomium.Windows.Forms
         Private ReadOnly globals As New Dictionary(Of String, JSObject)
         Private document As Dom.IDocument
         Private engine As Engine
+        ' Code parses as in a browser: a return outside a function is a syntax error.
+        Private Shared ReadOnly parsing As New ScriptParsingOptions With {.AllowReturnOutsideFunction = False, .RetainFunctionSourceText = True}
         Private address As Uri
         Private loadedHref As String
         Private started As Boolean
@@ -51,13 +53,13 @@ Namespace Awesomium.Windows.Forms
 
         Public Sub ExecuteJavascript(ByVal code As String)
             If engine Is Nothing Then Return
-            Run(Function() engine.Evaluate(code))
+            Run(Function() engine.Evaluate(code, parsing))
             FollowLocation()
         End Sub
 
         Public Function ExecuteJavascriptWithResult(ByVal code As String) As JSValue
             If engine Is Nothing Then Return JSValue.Null
-            Return FromPage(Run(Function() engine.Evaluate("(function () {" & code & vbLf & "})()")))
+            Return FromPage(Run(Function() engine.Evaluate(code, parsing)))
         End Function
 
         Private Sub LoadPage(ByVal page As Uri)
@@ -87,7 +89,7 @@ Namespace Awesomium.Windows.Forms
             Run(Function() engine.Call(engine.Evaluate("(function (get) { var p = document.documentElement; while (Object.getPrototypeOf(Object.getPrototypeOf(p)) !== Object.prototype) p = Object.getPrototypeOf(p); if (!('style' in document.documentElement)) Object.defineProperty(p, 'style', {get: get}); })"), getStyle))
             For Each script In document.Scripts.ToArray()
                 Dim code = If(script.HasAttribute("src"), ReadFile(New Uri(page, script.GetAttribute("src"))), script.Text)
-                Run(Function() engine.Evaluate(code))
+                Run(Function() engine.Evaluate(code, parsing))
             Next
             RaiseEvent TitleChanged(Me, New TitleChangedEventArgs With {.Title = document.Title})
             RaiseEvent DocumentReady(Me, New DocumentReadyEventArgs With {.ReadyState = DocumentReadyState.Loaded})
