@@ -1162,6 +1162,7 @@ Public Class Nitrix
         End If
         Try
             Dim kvp As New KeyValuePair(Of String, String)(e.Arguments.ElementAt(0).ToString.ToLower, e.Arguments.ElementAt(1).ToString)
+            isolatedTempStorage.RemoveAll(Function(p) p.Key = kvp.Key)
             isolatedTempStorage.Add(kvp)
             Return True
         Catch ex As Exception

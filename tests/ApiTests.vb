@@ -68,8 +68,8 @@ Public Class ApiTests
 
     <Fact>
     Public Sub StorageKeysIgnoreCase()
-        Using app = New NitroApp("J12 App", "storage.store('Colour', 'blue'); note(storage.fetch('COLOUR') + ' ' + storage.fetch('colour') + ' ' + storage.fetch('size'))", permissions:="""fs"", ""storage""").Start()
-            Assert.Equal({"blue blue null"}, app.Notes("blue"))
+        Using app = New NitroApp("J12 App", "storage.store('Colour', 'blue'); note(storage.fetch('COLOUR') + ' ' + storage.fetch('colour') + ' ' + storage.fetch('size')); storage.store('colour', 'red'); note('again ' + storage.fetch('Colour'))", permissions:="""fs"", ""storage""").Start()
+            Assert.Equal({"blue blue null", "again red"}, app.Notes("again"))
         End Using
     End Sub
 
