@@ -1147,7 +1147,9 @@ Public Class Nitrix
             _FileStream.Close()
             _FileStream.Dispose()
         Catch ex As Exception
+            _FileStream.Close()
             System.Windows.Forms.MessageBox.Show(ex.Message, "Upload Error", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+            Throw
         End Try
     End Sub
 

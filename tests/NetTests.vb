@@ -25,15 +25,17 @@ Public Class NetTests
         Dim ftpFolder = Directory.CreateTempSubdirectory("ftp").FullName
         Using app = New NitroApp("J11 App", "var d = OUT.replace('out.txt', ''), web = 'http://127.0.0.1:" & port & "/';" &
                                  "note('upload ' + net.uploadFile(d + 'manifest.json', web + 'upload', '', ''));" &
-                                 "note('ftp ' + net.uploadFileFTP(d + 'manifest.json', 'ftp://127.0.0.1:" & ftpPort & "/up.json', 'user', 'secret'));" &
+                                 "note('ftp ' + net.uploadFileFTP(d + 'manifest.json', 'ftp://127.0.0.1:" & ftpPort & "/up.json', 'user', 'secret')); note('ftp refused ' + net.uploadFileFTP(d + 'manifest.json', 'ftp://127.0.0.1:" & ftpPort & "/no.json', 'user', 'wrong'));" &
                                  "note('ping ' + net.ping('127.0.0.1') + ' ' + typeof net.online());" &
                                  "net.downloadFile(web + 'file.txt', d + 'down.txt', function (p) { note('progress ' + p) }, function () { note('downloaded ' + fs.readFile(d + 'down.txt')) });" &
                                  "net.secureDownloadFile(web + 'secure.txt', d + 'secure.txt', 'user', 'secret', function (p) { }, function () { note('secured ' + fs.readFile(d + 'secure.txt')) });", permissions:="""fs"", ""net""")
             Using ftp = Process.Start("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & ftpPort & " -w -d " & ftpFolder & " -u user -P secret")
                 Threading.Thread.Sleep(1000)
-                Dim notes = app.Start().Notes("ping")
+                app.Start()
+                NitroApp.Answer("Upload Error")
+                Dim notes = app.Notes("ping")
                 Dim manifest = File.ReadAllText(Path.Combine(app.Folder, "manifest.json"))
-                Assert.Equal({"upload true", "ftp true", "ping true boolean"}, notes.Take(3))
+                Assert.Equal({"upload true", "ftp true", "ftp refused false", "ping true boolean"}, notes.Take(4))
                 Assert.Contains(manifest, uploaded)
                 Assert.Equal(manifest, File.ReadAllText(Path.Combine(ftpFolder, "up.json")))
                 app.Notes("downloaded")
