@@ -170,7 +170,7 @@ Public Class Nitrix
         Dim ManifestObj As New jsonMaester(InfoString.Replace(Chr(9), "").Replace(vbNewLine, "").Replace("}", ",'x':'x',}").Replace(vbCr, "").Replace(vbLf, ""))
         'set properties
         Dim mversion = "2.0.0"
-        Dim rpkgm = False
+        Dim rpkgm = True
         Dim appnm = DirectCast(ManifestObj.GetProperty("application").Value, jsonMaester).GetProperty("name").Value.ToString
         Dim appver As String = "1.0.0.0"
         Dim appico As String = ""
@@ -210,8 +210,8 @@ Public Class Nitrix
     End Sub
 
     Public Sub relinkHomepage()
-        If NiBase.Source.ToString.ToLower <> "file:///" & IIf(homepage.Contains("*"), homepage.Replace("*", Application.StartupPath), homepage).ToString.ToLower.Replace("\", "/") And homepage <> Nothing Then
-            Me.NiBase.Source = New Uri(IIf(homepage.Contains("*"), homepage.Replace("*", Application.StartupPath), homepage).ToString)
+        If NiBase.Source.ToString.ToLower <> "file:///" & IIf(homepage.Contains("*"), homepage.Replace("*", manifestFolder), homepage).ToString.ToLower.Replace("\", "/") And homepage <> Nothing Then
+            Me.NiBase.Source = New Uri(IIf(homepage.Contains("*"), homepage.Replace("*", manifestFolder), homepage).ToString)
         End If
     End Sub
 
