@@ -10,7 +10,7 @@ Public Class ApiTests
             Assert.Equal({"list [app,fs]", "path null", "get null",
                           "errors [perm0:sys > You need permission to access this object,perm0:app > You need permission to access this object,perm0:app > You need permission to access this object," &
                           "Depreciated > This API has been depreciated, Permissions are now placed in the manifest,Depreciated > This API has been depreciated, Permissions are now placed in the manifest]"}, notes)
-            Assert.DoesNotContain("0x3, 0x3, 0x0", NitroApp.Run("xprop", "-id " & NitroApp.Window("^J3 App page$") & " _MOTIF_WM_HINTS"))
+            Assert.DoesNotContain("0x3, 0x3, 0x0", NitroApp.Xprop(NitroApp.Window("^J3 App page$"), "_MOTIF_WM_HINTS"))
         End Using
     End Sub
 
@@ -25,7 +25,7 @@ Public Class ApiTests
             Dim notes = app.Notes("page2")
             Assert.Equal({"J5 App,1.2.3,1.0.0.6,{""name"":""J5 App"",""NitixVersion"":""1.0.0.6"",""version"":""1.2.3"",""currentUser"":""" & Environment.UserName & """}",
                           "Renamed,9.9,7.7", "page2"}, notes)
-            Assert.Contains("Icon (32 x 32)", NitroApp.Run("xprop", "-id " & NitroApp.Window("^second$") & " _NET_WM_ICON"))
+            Assert.Contains("Icon (32 x 32)", NitroApp.Xprop(NitroApp.Window("^second$"), "_NET_WM_ICON"))
         End Using
     End Sub
 

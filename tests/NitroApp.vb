@@ -120,6 +120,11 @@ Public Class NitroApp
         Return Run("xdotool", args)
     End Function
 
+    ' A property of the X window with that id, as xprop prints it.
+    Public Shared Function Xprop(window As String, prop As String) As String
+        Return Run("xprop", "-id " & window & " " & prop)
+    End Function
+
     Public Shared Function Run(file As String, args As String) As String
         Dim info As New ProcessStartInfo(file, args) With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         Using p = Process.Start(info)

@@ -9,7 +9,7 @@ Public Class StartTests
                 Assert.Equal({"script", "draw:titleChanged", "startup::J1 v" & version & " page", "load:frame", "draw:loadedFrame"}, app.Notes("draw:loadedFrame"))
                 Dim w = NitroApp.Window("^J1 v" & version & " page$")
                 Assert.NotNull(w)
-                Assert.Equal(version >= 2, NitroApp.Run("xprop", "-id " & w & " _NET_WM_ICON").Contains("Icon (32 x 32)"))
+                Assert.Equal(version >= 2, NitroApp.Xprop(w, "_NET_WM_ICON").Contains("Icon (32 x 32)"))
                 Assert.True(Directory.Exists(app.SessionFolder))
             End Using
         Next

@@ -14,8 +14,8 @@ Public Class WindowTests
             Assert.Equal({"{""x"":50,""y"":60}{""width"":400,""height"":300}", "123,234", "{""width"":1024,""height"":768}", "minimized"}, app.Notes("minimized"))
             Assert.True(app.Exited())
             Dim w = NitroApp.Window("^J4 App page$")
-            Assert.True(NitroApp.Eventually(Function() NitroApp.Run("xprop", "-id " & w & " _NET_WM_STATE").Contains("_NET_WM_STATE_HIDDEN")))
-            Assert.Contains("0x3, 0x3, 0x0", NitroApp.Run("xprop", "-id " & w & " _MOTIF_WM_HINTS"))
+            Assert.True(NitroApp.Eventually(Function() NitroApp.Xprop(w, "_NET_WM_STATE").Contains("_NET_WM_STATE_HIDDEN")))
+            Assert.Contains("0x3, 0x3, 0x0", NitroApp.Xprop(w, "_MOTIF_WM_HINTS"))
         End Using
         wm.Kill()
     End Sub
@@ -39,10 +39,10 @@ Public Class WindowTests
             app.Start()
             Assert.Contains("true,true,true,true", app.Notes("true"))
             Assert.Contains("bindShell", app.Notes("bindShell"))
-            Assert.Contains("0x3, 0x3, 0x0", NitroApp.Run("xprop", "-id " & NitroApp.Window("^second$") & " _MOTIF_WM_HINTS"))
+            Assert.Contains("0x3, 0x3, 0x0", NitroApp.Xprop(NitroApp.Window("^second$"), "_MOTIF_WM_HINTS"))
             File.Create(Path.Combine(app.Folder, "out.txt.again")).Close()
             app.Start().Notes("back")
-            Assert.DoesNotContain("0x3, 0x3, 0x0", NitroApp.Run("xprop", "-id " & NitroApp.Window("^J7 App page$") & " _MOTIF_WM_HINTS"))
+            Assert.DoesNotContain("0x3, 0x3, 0x0", NitroApp.Xprop(NitroApp.Window("^J7 App page$"), "_MOTIF_WM_HINTS"))
         End Using
     End Sub
 End Class
