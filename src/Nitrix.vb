@@ -27,8 +27,8 @@ Public Class Nitrix
     Dim connectionMade As Boolean = False
     Dim permissions As New List(Of String)
 
-    Public r As Thread
-    Public rv As Thread
+    Public workThread As Thread
+    Public taskThread As Thread
 
     'List of errors
     Dim errlist As New List(Of String)
@@ -133,12 +133,12 @@ Public Class Nitrix
 
 
         'start workers
-        r = New Thread(AddressOf worktl)
-        r.IsBackground = True
-        r.Start()
-        rv = New Thread(AddressOf tasktl)
-        rv.IsBackground = True
-        rv.Start()
+        workThread = New Thread(AddressOf worktl)
+        workThread.IsBackground = True
+        workThread.Start()
+        taskThread = New Thread(AddressOf tasktl)
+        taskThread.IsBackground = True
+        taskThread.Start()
         connectionMade = True
         Me.myForm = f
     End Function
@@ -170,7 +170,7 @@ Public Class Nitrix
         Dim ManifestObj As New jsonMaester(InfoString.Replace(Chr(9), "").Replace(vbNewLine, "").Replace("}", ",'x':'x',}").Replace(vbCr, "").Replace(vbLf, ""))
         'set properties
         Dim mversion = "2.0.0"
-        Dim rpkgm = True
+        Dim appgpuacc = True
         Dim appnm = DirectCast(ManifestObj.GetProperty("application").Value, jsonMaester).GetProperty("name").Value.ToString
         Dim appver As String = "1.0.0.0"
         Dim appico As String = ""
@@ -195,7 +195,7 @@ Public Class Nitrix
                 appver = DirectCast(ManifestObj.GetProperty("application").Value, jsonMaester).GetProperty("version").Value.ToString
                 apphome = DirectCast(ManifestObj.GetProperty("application").Value, jsonMaester).GetProperty("homepage").Value.ToString
                 appico = DirectCast(ManifestObj.GetProperty("application").Value, jsonMaester).GetProperty("icon").Value.ToString 'required manifest 2.0
-                rpkgm = Boolean.Parse(DirectCast(ManifestObj.GetProperty("runtime").Value, jsonMaester).GetProperty("gpu_acceleration").Value.ToString)
+                appgpuacc = Boolean.Parse(DirectCast(ManifestObj.GetProperty("runtime").Value, jsonMaester).GetProperty("gpu_acceleration").Value.ToString)
                 mversion = DirectCast(ManifestObj.GetProperty("runtime").Value, jsonMaester).GetProperty("version").Value.ToString
 
             Case Else
@@ -206,7 +206,7 @@ Public Class Nitrix
         AppName = appnm
         homepage = apphome
         iconpath = appico
-        gpuacc = rpkgm
+        gpuacc = appgpuacc
     End Sub
 
     Public Sub relinkHomepage()
