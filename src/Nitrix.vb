@@ -162,12 +162,11 @@ Public Class Nitrix
     End Sub
 
     Private Sub getInfo()
-        Dim manifest As String = manifestPath
-        Dim infostream As New StreamReader(manifest)
+        Dim infostream As New StreamReader(manifestPath)
         Dim InfoString = infostream.ReadToEnd
         infostream.Close()
 
-        Dim ManifestObj As New jsonMaester(InfoString.Replace(Chr(9), "").Replace(vbNewLine, "").Replace("}", ",'x':'x',}").Replace(vbCr, "").Replace(vbLf, ""))
+        Dim ManifestObj As New jsonMaester(InfoString.Replace(vbTab, "").Replace(vbNewLine, "").Replace("}", ",'x':'x',}").Replace(vbCr, "").Replace(vbLf, ""))
         'set properties
         Dim mversion = "2.0.0"
         Dim appgpuacc = True
@@ -622,8 +621,7 @@ Public Class Nitrix
             Dim result = New List(Of JSValue)
             Dim paths = Directory.GetFiles(e.Arguments.ElementAt(0))
             For Each p In paths
-                Dim s As New JSValue(p)
-                result.Add(s)
+                result.Add(New JSValue(p))
             Next
             Return result.ToArray
         Catch ex As Exception
@@ -715,8 +713,7 @@ Public Class Nitrix
         'launch file
         Try
             proc = Process.Start(e.Arguments.ElementAt(0), e.Arguments.ElementAt(1))
-            Dim p As Integer = proc.Id
-            Return p
+            Return proc.Id
         Catch ex As Exception
             MsgBox(ex.Message)
             Return JSValue.Null
@@ -767,8 +764,7 @@ Public Class Nitrix
     End Function
 
     Public Function perm_list(sender As Object, e As JavascriptMethodEventArgs) As JSValue
-        Dim arr As String = "[" & String.Join(",", permissions.ToArray()) & "]"
-        Return arr
+        Return "[" & String.Join(",", permissions.ToArray()) & "]"
     End Function
 
     Public Function perm_remove(sender As Object, e As JavascriptMethodEventArgs) As JSValue
