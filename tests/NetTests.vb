@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 
-' J11: downloads, uploads and checks of the network, against servers on 127.0.0.1.
+' Downloads, uploads and checks of the network, against servers on 127.0.0.1.
 Public Class NetTests
 
     <Fact>
@@ -23,7 +23,7 @@ Public Class NetTests
                                    Loop
                                End Sub)
         Dim ftpFolder = Directory.CreateTempSubdirectory("ftp").FullName
-        Using app = New NitroApp("J11 App", "var d = OUT.replace('out.txt', ''), web = 'http://127.0.0.1:" & port & "/';" &
+        Using app = New NitroApp("Net App", "var d = OUT.replace('out.txt', ''), web = 'http://127.0.0.1:" & port & "/';" &
                                  "note('upload ' + net.uploadFile(d + 'manifest.json', web + 'upload', '', ''));" &
                                  "note('ftp ' + net.uploadFileFTP(d + 'manifest.json', 'ftp://127.0.0.1:" & ftpPort & "/up.json', 'user', 'secret')); note('ftp refused ' + net.uploadFileFTP(d + 'manifest.json', 'ftp://127.0.0.1:" & ftpPort & "/no.json', 'user', 'wrong'));" &
                                  "note('ping ' + net.ping('127.0.0.1') + ' ' + typeof net.online());" &

@@ -1,13 +1,13 @@
-' J1 and J2: starting an app, and the first-run permission prompt.
+' Starting an app, and the first-run permission prompt.
 Public Class StartTests
 
     <Fact>
     Public Sub EachManifestVersionStartsItsApp()
         For version = 1 To 3
-            Using app = New NitroApp("J1 v" & version, "note('script'); function startup(w) { note('startup:' + w + ':' + app.get('Name')) }" &
+            Using app = New NitroApp("Start v" & version, "note('script'); function startup(w) { note('startup:' + w + ':' + app.get('Name')) }" &
                                      "function load(w) { note('load:' + w) } function draw(w) { note('draw:' + w) }", version:=version).Start()
-                Assert.Equal({"script", "draw:titleChanged", "startup::J1 v" & version & " page", "load:frame", "draw:loadedFrame"}, app.Notes("draw:loadedFrame"))
-                Dim w = NitroApp.Window("^J1 v" & version & " page$")
+                Assert.Equal({"script", "draw:titleChanged", "startup::Start v" & version & " page", "load:frame", "draw:loadedFrame"}, app.Notes("draw:loadedFrame"))
+                Dim w = NitroApp.Window("^Start v" & version & " page$")
                 Assert.NotNull(w)
                 Assert.Equal(version >= 2, NitroApp.Xprop(w, "_NET_WM_ICON").Contains("Icon (32 x 32)"))
                 Assert.True(Directory.Exists(app.SessionFolder))
@@ -17,7 +17,7 @@ Public Class StartTests
 
     <Fact>
     Public Sub UnknownManifestVersionIsReported()
-        Using app = New NitroApp("J1 v9", "note('script')", version:=9).Start()
+        Using app = New NitroApp("Start v9", "note('script')", version:=9).Start()
             NitroApp.Answer("shock:no_manifest")
             Assert.Equal({"script"}, app.Notes("script"))
         End Using
@@ -25,8 +25,8 @@ Public Class StartTests
 
     <Fact>
     Public Sub PermissionsAreAskedOnFirstStartOnly()
-        Using app = New NitroApp("J2 App", "note('started'); app.close()", firstRun:=True).Start()
-            Assert.NotNull(NitroApp.Window("^J2 App asks for these permissions:$"))
+        Using app = New NitroApp("First Run App", "note('started'); app.close()", firstRun:=True).Start()
+            Assert.NotNull(NitroApp.Window("^First Run App asks for these permissions:$"))
             Assert.NotNull(NitroApp.Window("^- app.*- fs$"))
             NitroApp.Answer("Permissions")
             app.Notes("started")
