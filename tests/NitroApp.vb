@@ -75,13 +75,13 @@ Public Class NitroApp
     End Function
 
     ' The X window whose name matches the pattern, waited for; Nothing if none comes.
-    Public Shared Function Window(pattern As String, Optional seconds As Integer = 30) As String
-        For i = 1 To seconds * 5
-            Dim found = Xdotool("search --name """ & pattern & """").Split(vbLf).First()
-            If found <> "" Then Return found
-            Threading.Thread.Sleep(200)
-        Next
-        Return Nothing
+    Public Shared Function Window(pattern As String) As String
+        Dim found = ""
+        Eventually(Function()
+                       found = Xdotool("search --name """ & pattern & """").Split(vbLf).First()
+                       Return found <> ""
+                   End Function)
+        Return If(found = "", Nothing, found)
     End Function
 
     ' Whether no X window's name matches the pattern, waited for.
